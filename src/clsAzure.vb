@@ -17,9 +17,9 @@ Public Class clsAzure
     Private EL As New DLL_Error_Log.clsErrorLog
 
     ' Get working path
-    Private sWorkingPath As String = Replace(Assembly.GetExecutingAssembly.Location, "Lib\", "")
+    Private sWorkingPath As String = Replace(Assembly.GetExecutingAssembly.Location, "Lib" & Path.DirectorySeparatorChar, "")
     ' The config file is placed in the working folder
-    Private sConfigFile As String = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf("\")) + "\Config"
+    Private sConfigFile As String = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf(Path.DirectorySeparatorChar)) + Path.DirectorySeparatorChar + "Config"
 
     Private sConnStr As String = "Server=azure-db.example;Database=tcmaDataUpload;Trusted_Connection=true;Encrypt=True; User ID=<USER_ID>;Password=<PASSWORD>;"
     Private sDBType As String = ""
