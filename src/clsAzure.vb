@@ -397,11 +397,11 @@ Public Class clsAzure
         Try
             ' If no transaction...
             If gCommand Is Nothing Then
-                Using command As New SqlCommand(SQL, conn)
+                If Not openConnection() Then
+                    Throw New Exception
+                End If
 
-                    If Not openConnection() Then
-                        Throw New Exception
-                    End If
+                Using command As New SqlCommand(SQL, conn)
 
                     command.CommandTimeout = 0
                     command.ExecuteNonQuery()
@@ -443,11 +443,11 @@ Public Class clsAzure
         Dim reader As SqlDataReader = Nothing
 
         Try
-            Using command As New SqlCommand(SQL, conn)
+            If Not openConnection() Then
+                Throw New Exception
+            End If
 
-                If Not openConnection() Then
-                    Throw New Exception
-                End If
+            Using command As New SqlCommand(SQL, conn)
 
                 reader = command.ExecuteReader()
 
