@@ -78,7 +78,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub KeyWithDateFormatStartsAtOneInANewPeriodThenFollowsTheCounter()
         Dim period = "R" & Now.ToString("yyyyMM")
-        Db("DELETE FROM registration")
+        Db("DELETE FROM registration WHERE reg_id LIKE $1", period & "%")
         SetKey("reg_id", "R", "yyyyMM", 4, 7)
         Assert.Equal(period & "0001", oAzure.sGetPrimaryKey("reg_id"))
         Assert.Equal(1L, Db("SELECT key_next_no FROM key_setting WHERE key_name = $1", "reg_id"))
