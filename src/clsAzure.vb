@@ -584,9 +584,9 @@ Public Class clsAzure
         Try
             ' Open connection
             tmpConn = connOpenNewConnection()
-            If tmpConn Is Nothing Then Return ""
+            If tmpConn Is Nothing Then Return True
 
-            strSelect = "SELECT " & IIf(tmpConn.ConnectionString.LastIndexOf("Access") > -1, "IIF", "IF") & "(COUNT(*) IS NULL,0,COUNT(*)) AS COUNTPK FROM " & psTable & " WHERE " & psKeyName & " = '" & Replace(psPK, "'", "''") & "'"
+            strSelect = "SELECT IIF(COUNT(*) IS NULL,0,COUNT(*)) AS COUNTPK FROM " & psTable & " WHERE " & psKeyName & " = '" & Replace(psPK, "'", "''") & "'"
             Using command As New SqlCommand(strSelect, tmpConn)
 
                 reader = command.ExecuteReader()

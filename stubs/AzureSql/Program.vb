@@ -32,6 +32,10 @@ Module AzureSql
     Private Function OpenDb() As SqliteConnection
         Dim db As New SqliteConnection("Data Source=" & sDbFile & ";Pooling=False")
         db.Open()
+        ' SQLite takes if() for iif(); T-SQL has no such function
+        db.CreateFunction(Of Object, Object, Object, Object)("if", Function(a, b, c)
+                                                                      Throw New InvalidOperationException("Incorrect syntax near the keyword 'IF'.")
+                                                                  End Function)
         Return db
     End Function
 
