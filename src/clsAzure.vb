@@ -454,7 +454,7 @@ Public Class clsAzure
                 If reader.HasRows Then
                     reader.Read()
 
-                    If Not reader.IsDBNull(0) Then
+                    If Not reader.IsDBNull(reader.GetOrdinal(pCol)) Then
                         sData = reader(pCol)
                         reader.Close()
                     Else

@@ -35,6 +35,7 @@ Public Class DatabaseTests
         Db("DELETE FROM patient WHERE pat_id = $1", "T_FIRST")
         Assert.True(New DLL_Azure.clsAzure().bExNonQuery("INSERT INTO patient (pat_id) VALUES ('T_FIRST')"))
         Assert.Equal("T_FIRST", New DLL_Azure.clsAzure().sExReader("SELECT pat_id FROM patient WHERE pat_id = 'T_FIRST'", "pat_id"))
+        Assert.Equal("T_FIRST", oAzure.sExReader("SELECT NULL AS n, pat_id FROM patient WHERE pat_id = 'T_FIRST'", "pat_id"))
     End Sub
 
     <Fact>
