@@ -273,7 +273,7 @@ Public Class clsAzure
         Catch ex As Exception
             Return False
         Finally
-            conn.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
@@ -342,7 +342,7 @@ Public Class clsAzure
             End If
 
         Catch ex As Exception
-            conn.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Sub
 
@@ -365,7 +365,7 @@ Public Class clsAzure
         Finally
             gCommand = Nothing
 
-            conn.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
@@ -388,7 +388,7 @@ Public Class clsAzure
         Finally
             gCommand = Nothing
 
-            conn.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
@@ -421,7 +421,7 @@ Public Class clsAzure
         Catch ex As Exception
 
             If gCommand Is Nothing Then
-                conn.Close()
+                If conn IsNot Nothing Then conn.Close()
 
                 Return False
             Else
@@ -469,7 +469,7 @@ Public Class clsAzure
 
             Return ""
         Finally
-            conn.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
