@@ -168,6 +168,7 @@ Public Class clsAzure
 
     Public Sub Dispose()
         Try
+            If conn IsNot Nothing Then conn.Dispose()
             Me.Finalize()
         Catch ex As Exception
 
