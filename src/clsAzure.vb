@@ -199,7 +199,7 @@ Public Class clsAzure
                 Row = .Select("name = 'Type'")
                 If Row.Length = 0 Then
 
-                    sDBTypeIndex = CStr(0)
+                    sDBTypeIndex = "0"
 
                     newRow = .NewRow()
                     newRow("name") = "Type"
@@ -219,7 +219,7 @@ Public Class clsAzure
                 sLocationID = Row(0).Item("value").ToString
 
                 Select Case sDBTypeIndex
-                    Case CStr(0)
+                    Case "0"
                         ' If SQL Server...
                         sConnStr = "Server=azure-db.example;Database=TCMADataUpload;User ID=<USER_ID>;Password=<PASSWORD>;Trusted_Connection=False;Encrypt=True;Connection Timeout=5;"
                         conn = New SqlConnection(sConnStr)
@@ -229,7 +229,7 @@ Public Class clsAzure
                         End If
 
                         Return True
-                    Case CStr(1)
+                    Case "1"
                         sConnStr = "Server=azure-db.example;Database=tcmaDataUpload;Encrypt=True; User ID=<USER_ID>;Password=<PASSWORD>;Connection Timeout=5;"
                         conn = New SqlConnection(sConnStr)
 
