@@ -36,7 +36,6 @@ Public Class clsAzure
     Public Overloads Function AES_Encrypt(ByVal input As String, ByVal pass As String) As String
         Dim AES As New System.Security.Cryptography.RijndaelManaged
         Dim Hash_AES As New System.Security.Cryptography.MD5CryptoServiceProvider
-        Dim encrypted As String = ""
 
         Try
             Dim hash(31) As Byte
@@ -45,12 +44,10 @@ Public Class clsAzure
             Array.Copy(temp, 0, hash, 15, 16)
             AES.Key = hash
             AES.Mode = Security.Cryptography.CipherMode.ECB
-            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
+            Dim AESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
 
-            Dim Buffer As Byte() = System.Text.ASCIIEncoding.UTF8.GetBytes(input)
-            encrypted = Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
-
-            Return encrypted
+            Dim Buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(input)
+            Return Convert.ToBase64String(AESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch ex As Exception
             Return ""
         End Try
@@ -59,7 +56,6 @@ Public Class clsAzure
     Public Overloads Function AES_Decrypt(ByVal input As String, ByVal pass As String) As String
         Dim AES As New System.Security.Cryptography.RijndaelManaged
         Dim Hash_AES As New System.Security.Cryptography.MD5CryptoServiceProvider
-        Dim decrypted As String = ""
 
         Try
             Dim hash(31) As Byte
@@ -68,10 +64,9 @@ Public Class clsAzure
             Array.Copy(temp, 0, hash, 15, 16)
             AES.Key = hash
             AES.Mode = Security.Cryptography.CipherMode.ECB
-            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
+            Dim AESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
             Dim Buffer As Byte() = Convert.FromBase64String(input)
-            decrypted = System.Text.UTF8Encoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
-            Return decrypted
+            Return System.Text.UTF8Encoding.UTF8.GetString(AESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
         Catch ex As Exception
             Return ""
         End Try
