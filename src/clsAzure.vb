@@ -509,7 +509,6 @@ Public Class clsAzure
                 ' Get header and zero
                 If .Item("key_dt_format").ToString.Trim = "" Then
                     sMCNo = sMCNo & .Item("key_header").ToString.Trim
-                    sMCNo = sMCNo & ""
                     sMCNo = sMCNo & (.Item("key_next_no").ToString.Trim.PadLeft(.Item("key_zero"), "0"))
                 Else
                     sMCNo = sMCNo & .Item("key_header").ToString.Trim
