@@ -487,7 +487,7 @@ Public Class clsAzure
         Dim tmpConn As SqlConnection = Nothing
         Dim clsAzure As New clsAzure
         Dim SQL As String = ""
-        Dim sMCNo As String = ""
+        Dim sPrimaryKey As String = ""
         Dim sTable As String = ""
         Dim sData As String = ""
         Try
@@ -508,12 +508,12 @@ Public Class clsAzure
             With clsAzure.dv(0)
                 ' Get header and zero
                 If .Item("key_dt_format").ToString.Trim = "" Then
-                    sMCNo = sMCNo & .Item("key_header").ToString.Trim
-                    sMCNo = sMCNo & (.Item("key_next_no").ToString.Trim.PadLeft(.Item("key_zero"), "0"))
+                    sPrimaryKey = sPrimaryKey & .Item("key_header").ToString.Trim
+                    sPrimaryKey = sPrimaryKey & (.Item("key_next_no").ToString.Trim.PadLeft(.Item("key_zero"), "0"))
                 Else
-                    sMCNo = sMCNo & .Item("key_header").ToString.Trim
+                    sPrimaryKey = sPrimaryKey & .Item("key_header").ToString.Trim
                     ' Get datetime
-                    sMCNo = sMCNo & (Now.ToString(.Item("key_dt_format").ToString.Trim()))
+                    sPrimaryKey = sPrimaryKey & (Now.ToString(.Item("key_dt_format").ToString.Trim()))
                     Select Case psKeyName
                         Case "pat_id"
                             sTable = "patient"
@@ -534,7 +534,7 @@ Public Class clsAzure
                         Case "stkShift_id"
                             sTable = "stock_shift"
                     End Select
-                    SQL = "SELECT " & psKeyName & " AS key_col FROM " & sTable & " WHERE " & psKeyName & " LIKE '" & sMCNo & "%'"
+                    SQL = "SELECT " & psKeyName & " AS key_col FROM " & sTable & " WHERE " & psKeyName & " LIKE '" & sPrimaryKey & "%'"
                     sData = clsAzure.sExReader(SQL, "key_col")
 
                     ' For safety, if key_next_no not found, create this primary key at key_setting and insert the record into table
@@ -543,14 +543,14 @@ Public Class clsAzure
                         If Not bExNonQuery(SQL, , psPatID) Then
                             Return ""
                         Else
-                            sMCNo = sMCNo & ("1".PadLeft(.Item("key_zero"), "0"))
+                            sPrimaryKey = sPrimaryKey & ("1".PadLeft(.Item("key_zero"), "0"))
                         End If
                     Else
-                        sMCNo = sMCNo & (.Item("key_next_no").ToString.Trim.PadLeft(.Item("key_zero"), "0"))
+                        sPrimaryKey = sPrimaryKey & (.Item("key_next_no").ToString.Trim.PadLeft(.Item("key_zero"), "0"))
                     End If
                 End If
             End With
-            Return sMCNo
+            Return sPrimaryKey
         Catch ex As Exception
             Return ""
         Finally
